@@ -8,6 +8,8 @@ Public Class Form_SelectNetwork
     Public Shared SelectedNetworks As New Dictionary(Of String, List(Of ObjectId))
 
     Private Sub Form_SelectNetwork_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' A form closed without Exportar leaves nothing chosen, not the choice of an earlier run.
+        SelectedNetworks.Clear()
         Try
             ' Limpa a treeview
             TV_Networks.Nodes.Clear()
