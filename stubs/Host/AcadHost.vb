@@ -12,6 +12,13 @@ Public Module AcadHost
     <STAThread>
     Public Sub Main(args As String())
         Dim doc = Application.DocumentManager.Open(Path.GetFullPath(args(0)))
+        ' Resolves the plug-in's own dependencies from its folder, whatever version is asked for.
+        Dim folder = Path.GetDirectoryName(Path.GetFullPath(args(1)))
+        AddHandler AppDomain.CurrentDomain.AssemblyResolve,
+            Function(sender, e)
+                Dim file = Path.Combine(folder, New AssemblyName(e.Name).Name & ".dll")
+                Return If(IO.File.Exists(file), Assembly.LoadFrom(file), Nothing)
+            End Function
         Dim commands As New Dictionary(Of String, MethodInfo)(StringComparer.OrdinalIgnoreCase)
         For Each type In Assembly.LoadFrom(args(1)).GetTypes()
             For Each method In type.GetMethods()
