@@ -99,8 +99,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Class
 
     Public Class DBObject
-        Implements IDisposable
-
         Friend Db As Database
         Friend H As Long
         Private erased As Boolean
@@ -123,12 +121,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property Handle As Handle
             Get
                 Return New Handle(H)
-            End Get
-        End Property
-
-        Public ReadOnly Property Database As Database
-            Get
-                Return Db
             End Get
         End Property
 
@@ -210,9 +202,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             target.Add(copy)
             Return copy
         End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
     End Class
 
     Public Class Entity

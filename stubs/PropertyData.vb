@@ -150,7 +150,7 @@ Namespace Autodesk.Aec.PropertyData.DatabaseServices
                 ps.properties.Add(d)
                 ps.values.Add(d.DefaultData)
             Next
-            obj.Database.Add(ps)
+            obj.Db.Add(ps)
         End Sub
 
         Public Function PropertyNameToId(name As String) As Integer
@@ -214,7 +214,7 @@ Namespace Autodesk.Aec.PropertyData.DatabaseServices
         End Sub
 
         Public Shared Function GetPropertySets(obj As DBObject) As ObjectIdCollection
-            Return New ObjectIdCollection(obj.Database.Objects.OfType(Of PropertySet).Where(Function(p) Not p.IsErased AndAlso p.Ref("Owner").Equals(obj.ObjectId)).Select(Function(p) p.ObjectId))
+            Return New ObjectIdCollection(obj.Db.Objects.OfType(Of PropertySet).Where(Function(p) Not p.IsErased AndAlso p.Ref("Owner").Equals(obj.ObjectId)).Select(Function(p) p.ObjectId))
         End Function
     End Class
 
