@@ -45,27 +45,32 @@ Namespace Autodesk.AutoCAD.EditorInput
     End Enum
 
     Public Class KeywordCollection
-        Private ReadOnly words As New List(Of String)
+        Private ReadOnly words As New List(Of (GlobalName As String, LocalName As String, DisplayName As String))
 
         Public Property [Default] As String
 
         Public Sub Add(globalName As String)
-            words.Add(globalName)
+            Add(globalName, globalName, globalName)
+        End Sub
+
+        Public Sub Add(globalName As String, localName As String, displayName As String)
+            words.Add((globalName, localName, displayName))
         End Sub
 
         Public Function GetDisplayString(showNoDefault As Boolean) As String
-            Return "[" & String.Join("/", words.Select(AddressOf LastWord)) & "]"
+            Return "[" & String.Join("/", words.Select(Function(k) LastWord(k.DisplayName))) & "]"
         End Function
 
         Friend Shared Function LastWord(keyword As String) As String
             Return keyword.Split(" "c).Last()
         End Function
 
-        ' The keyword whose last word is the input, whole or its capital letters, in any case.
+        ' The global name of the keyword whose local name's last word is the input, whole or its
+        ' capital letters, in any case.
         Friend Function Match(input As String) As String
             Return words.FirstOrDefault(Function(k) input <> "" AndAlso
-                (LastWord(k).Equals(input, StringComparison.OrdinalIgnoreCase) OrElse
-                 New String(LastWord(k).Where(Function(c) Char.IsUpper(c)).ToArray()).Equals(input, StringComparison.OrdinalIgnoreCase)))
+                (LastWord(k.LocalName).Equals(input, StringComparison.OrdinalIgnoreCase) OrElse
+                 New String(LastWord(k.LocalName).Where(Function(c) Char.IsUpper(c)).ToArray()).Equals(input, StringComparison.OrdinalIgnoreCase))).GlobalName
         End Function
     End Class
 

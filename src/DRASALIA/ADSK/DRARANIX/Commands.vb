@@ -132,10 +132,10 @@ Public Class Commands
 
                 'Perguntar para qual arquivo exportar
                 Dim pkoWhere As New PromptKeywordOptions(vbLf & "Exportar os sólidos para:")
-                pkoWhere.Keywords.Add("arquivo Corrente")
-                pkoWhere.Keywords.Add("arquivo Existente")
-                pkoWhere.Keywords.Add("arquivo Novo")
-                pkoWhere.Keywords.Default = "arquivo Corrente"
+                pkoWhere.Keywords.Add("Corrente", "Corrente", "arquivo Corrente")
+                pkoWhere.Keywords.Add("Existente", "Existente", "arquivo Existente")
+                pkoWhere.Keywords.Add("Novo", "Novo", "arquivo Novo")
+                pkoWhere.Keywords.Default = "Corrente"
 
                 Dim where As PromptResult = AcadEditor.GetKeywords(pkoWhere)
 
@@ -144,8 +144,8 @@ Public Class Commands
                     Exit Sub
                 End If
 
-                ' These checks compare against the word after "arquivo" in the keywords added
-                ' above. Renaming a keyword means changing both places.
+                ' These checks compare against the global names of the keywords added above.
+                ' Renaming a keyword means changing both places.
                 If where.StringResult = "Corrente" Then
                     ' Only this branch commits t. In the file branches, and on cancel, t is
                     ' disposed without commit, so the solids created in the current drawing are
