@@ -180,10 +180,12 @@ Public Class CommandTests
   <Solid3d handle=""11"" Volume=""1"" />
   <PropertySet handle=""12"" Owner=""11"" PropertySetDefinitionName=""PS_Pipes""><Property Name=""HANDLE_PIPE"" DataType=""Text"" Value=""25"" /></PropertySet>
   <Solid3d handle=""13"" Volume=""2"" />
+  <Solid3d handle=""14"" Volume=""3"" />
+  <PropertySet handle=""15"" Owner=""14"" PropertySetDefinitionName=""PS_Pipes""><Property Name=""HANDLE_PIPE"" DataType=""Text"" Value=""—"" /></PropertySet>
 </Drawing>")
         ChooseFile(target, "Open")
         Run("25 21" & vbLf & "E" & vbLf)
-        Assert.Equal("21 25 solid 13", PartHandles(Read(target)))
+        Assert.Equal("— 21 25 solid 13", PartHandles(Read(target)))
         Assert.Equal("0.600m", Solids(Read(target))("25")("DIAMETRO"))
         Assert.Empty(Solids(Current))
     End Sub

@@ -332,8 +332,10 @@ Partial Public Class Utils
                             If pipeProperties.TryGetValue("HANDLE_PIPE", handleValue) Then
                                 Dim handleString As String = handleValue.ToString() ' Obtém a string do handle
                                 ' The handle is stored as a hexadecimal string. Example: "1A3F"
-                                ' gives 6719.
-                                entityHandle = New Handle(Convert.ToInt64(handleString, 16))
+                                ' gives 6719. Text that is not hex, such as the default "—", leaves
+                                ' the default Handle.
+                                Dim handleNumber As Long
+                                If Long.TryParse(handleString, Globalization.NumberStyles.HexNumber, Nothing, handleNumber) Then entityHandle = New Handle(handleNumber)
                             End If
                         Else
                             Try
@@ -347,7 +349,8 @@ Partial Public Class Utils
                                     Dim handleValue As Object = Nothing
                                     If structureProperties.TryGetValue("HANDLE_STRUCTURE", handleValue) Then
                                         Dim handleString As String = handleValue.ToString() ' Obtém a string do handle
-                                        entityHandle = New Handle(Convert.ToInt64(handleString, 16))
+                                        Dim handleNumber As Long
+                                        If Long.TryParse(handleString, Globalization.NumberStyles.HexNumber, Nothing, handleNumber) Then entityHandle = New Handle(handleNumber)
                                     End If
                                 End If
                             Catch ex As Autodesk.AutoCAD.Runtime.Exception
