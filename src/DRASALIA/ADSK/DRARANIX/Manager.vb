@@ -51,7 +51,11 @@ Public Class Manager
             ' Specify embedded resource during runtime
             Using stream As Stream = Assembly.GetExecutingAssembly().GetManifestResourceStream("ExportPipeNetworkSolids.PipeNetwork_16x16.png")
                 If stream IsNot Nothing Then
-                    Return New Bitmap(stream)
+                    ' A Bitmap read from a stream needs that stream for its whole life, so a copy
+                    ' that does not is returned.
+                    Using image As New Bitmap(stream)
+                        Return New Bitmap(image)
+                    End Using
                 Else
                     Return Nothing
                 End If
