@@ -202,6 +202,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             target.Add(copy)
             Return copy
         End Function
+
+        ' Nothing native to free in the stand-in.
+        Public Sub Dispose()
+        End Sub
     End Class
 
     Public Class Entity

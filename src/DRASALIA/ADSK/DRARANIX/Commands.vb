@@ -118,6 +118,8 @@ Public Class Commands
                     Else
                         AcadEditor.WriteMessage(vbLf & "Erro inesperado: {0}", ex.Message)
                     End If
+                Else
+                    AcadEditor.WriteMessage(vbLf & "Erro inesperado: {0}", ex.Message)
                 End If
 
             End Try

@@ -95,8 +95,9 @@ Public Class ExportPipeNetworkSolids
         'verifica se o sólido é válido, se não for, registra e sai
         Dim solid As Solid3d = obj.Solid3dBody
         ' This check comes after the erase above. A part whose body has zero volume keeps no solid
-        ' at all and is only recorded in the failure list.
+        ' at all and is only recorded in the failure list; its body, outside the drawing, is disposed.
         If solid.MassProperties.Volume = 0 Then
+            solid.Dispose()
             Globals.notCreatedPipesStructures.Add(Tuple.Create(obj.Handle.ToString, obj.Name, obj.NetworkName))
             Exit Sub
         End If
