@@ -17,7 +17,7 @@ Public Class ExportPipeNetworkSolids
         ' An empty collection means every network in the active Civil document. Only the local
         ' parameter is reassigned, so the caller's collection stays empty.
         If ids.Count = 0 Then
-            '4. se a lista recebida estiver vazia, cria uma nova lista com as networks
+            'se a lista recebida estiver vazia, cria uma nova lista com as networks
             ids = New ObjectIdCollection
             For Each id As ObjectId In Manager.CivilDoc.GetPipeNetworkIds
                 ids.Add(id)
@@ -25,10 +25,10 @@ Public Class ExportPipeNetworkSolids
         End If
 
         For Each idNetwork As ObjectId In ids
-            '5. em cada network
+            'em cada network
             Dim network As Network = TryCast(tr.GetObject(idNetwork, OpenMode.ForRead), Network)
 
-            '6. obtém os sólidos das estruturas e tubulações e insere nos layers correspondentes
+            'obtém os sólidos das estruturas e tubulações e insere nos layers correspondentes
             If network IsNot Nothing Then
                 For Each id As ObjectId In network.GetPipeIds
                     Dim objC As Pipe = TryCast(tr.GetObject(id, OpenMode.ForRead), Pipe)

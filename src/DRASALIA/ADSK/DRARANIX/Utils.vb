@@ -177,7 +177,7 @@ Partial Public Class Utils
     End Function
 
     Public Shared Sub SetPSDataToObject(entId As ObjectId, propertysetName As String, values As Dictionary(Of String, Object))
-        ' 1) Start a transaction in entId.Database
+        ' Start a transaction in entId.Database
         Using tr As Transaction = entId.Database.TransactionManager.StartTransaction()
             ' Get the DBObject
             Dim dbObj As Autodesk.AutoCAD.DatabaseServices.DBObject = tr.GetObject(entId, OpenMode.ForRead)
