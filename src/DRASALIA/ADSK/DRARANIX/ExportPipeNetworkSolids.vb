@@ -34,7 +34,7 @@ Public Class ExportPipeNetworkSolids
                     Dim objC As Pipe = TryCast(tr.GetObject(id, OpenMode.ForRead), Pipe)
 
                     If objC IsNot Nothing Then
-                        ExportSolidAndAddPropertySets(tr, id.Database, objC, "PS_Pipes")
+                        ExportSolidAndAddPropertySets(tr, id.Database, objC, Globals.psPipesName)
                     End If
                 Next
 
@@ -42,7 +42,7 @@ Public Class ExportPipeNetworkSolids
                     Dim objC As [Structure] = TryCast(tr.GetObject(id, OpenMode.ForRead), [Structure])
 
                     If objC IsNot Nothing Then
-                        ExportSolidAndAddPropertySets(tr, id.Database, objC, "PS_Structure")
+                        ExportSolidAndAddPropertySets(tr, id.Database, objC, Globals.psStructureName)
                     End If
                 Next
             End If
@@ -57,14 +57,14 @@ Public Class ExportPipeNetworkSolids
                 Dim pipe As Pipe = TryCast(tr.GetObject(id, OpenMode.ForRead), Pipe)
 
                 If pipe IsNot Nothing Then
-                    ExportSolidAndAddPropertySets(tr, id.Database, pipe, "PS_Pipes")
+                    ExportSolidAndAddPropertySets(tr, id.Database, pipe, Globals.psPipesName)
                 End If
 
             ElseIf id.ObjectClass.Name.Equals("AeccDbStructure") Then
                 Dim [structure] As [Structure] = TryCast(tr.GetObject(id, OpenMode.ForRead), [Structure])
 
                 If [structure] IsNot Nothing Then
-                    ExportSolidAndAddPropertySets(tr, id.Database, [structure], "PS_Structure")
+                    ExportSolidAndAddPropertySets(tr, id.Database, [structure], Globals.psStructureName)
                 End If
             End If
         Next

@@ -15,11 +15,10 @@ Namespace DRASALIA.ADSK.DRARANIX
 Partial Public Class Utils
 
     Public Shared Sub CreatePipePropertySetDefinitions()
-        ' These set names must match the literals used in ListAllPipeNetwork3DSolids.
-        CreatePropertySetDefinition("PS_Pipes", "Informações sobre Pipes - Country Kit Brazil 2026 - DRASALIA", AddressOf CreatePipeProperties)
+        CreatePropertySetDefinition(Globals.psPipesName, "Informações sobre Pipes - Country Kit Brazil 2026 - DRASALIA", AddressOf CreatePipeProperties)
     End Sub
     Public Shared Sub CreateStructurePropertySetDefinitions()
-        CreatePropertySetDefinition("PS_Structure", "Informações sobre Structures - Country Kit Brazil 2026 - DRASALIA", AddressOf CreateStructureProperties)
+        CreatePropertySetDefinition(Globals.psStructureName, "Informações sobre Structures - Country Kit Brazil 2026 - DRASALIA", AddressOf CreateStructureProperties)
     End Sub
     Private Shared Sub CreatePropertySetDefinition(ByVal propSetDefName As String, ByVal description As String, ByVal addProperties As Action(Of PropertySetDefinition))
         Try
@@ -322,12 +321,12 @@ Partial Public Class Utils
 
                     Try
                         ' Verifica se o Solid3D possui o PropertySet "Pipes"
-                        Dim pipePropertySet As PropertySet = GetPropertySetFromEntity("PS_Pipes", ent, tr, False)
+                        Dim pipePropertySet As PropertySet = GetPropertySetFromEntity(Globals.psPipesName, ent, tr, False)
 
                         If Not IsNothing(pipePropertySet) Then
                             entityType = "Pipe"
                             ' Coletando o handle de PS_Pipes
-                            Dim pipeProperties As Dictionary(Of String, Object) = GetPropertySetDataFromEntity(objId, "PS_Pipes")
+                            Dim pipeProperties As Dictionary(Of String, Object) = GetPropertySetDataFromEntity(objId, Globals.psPipesName)
                             Dim handleValue As Object = Nothing
                             If pipeProperties.TryGetValue("HANDLE_PIPE", handleValue) Then
                                 Dim handleString As String = handleValue.ToString() ' Obtém a string do handle
@@ -340,12 +339,12 @@ Partial Public Class Utils
                         Else
                             Try
                                 ' Se não for Pipe, verifica se possui o PropertySet "Structures"
-                                Dim structurePropertySet As PropertySet = GetPropertySetFromEntity("PS_Structure", ent, tr, False)
+                                Dim structurePropertySet As PropertySet = GetPropertySetFromEntity(Globals.psStructureName, ent, tr, False)
 
                                 If Not IsNothing(structurePropertySet) Then
                                     entityType = "Structure"
                                     ' Coletando o handle de PS_Structures
-                                    Dim structureProperties As Dictionary(Of String, Object) = GetPropertySetDataFromEntity(objId, "PS_Structure")
+                                    Dim structureProperties As Dictionary(Of String, Object) = GetPropertySetDataFromEntity(objId, Globals.psStructureName)
                                     Dim handleValue As Object = Nothing
                                     If structureProperties.TryGetValue("HANDLE_STRUCTURE", handleValue) Then
                                         Dim handleString As String = handleValue.ToString() ' Obtém a string do handle
