@@ -57,18 +57,18 @@ Public Class Commands
 
                 If psr.Status = PromptStatus.OK Then
 
-                    Dim netOrStructIdCol As New ObjectIdCollection
+                    Dim pipeOrStructIdCol As New ObjectIdCollection
                     For Each objId As ObjectId In psr.Value.GetObjectIds
                         ' If any pipe or structure is picked, only those are exported and any
                         ' picked networks are ignored.
                         If objId.ObjectClass.Name.Equals("AeccDbPipe") Or objId.ObjectClass.Name.Equals("AeccDbStructure") Then
-                            netOrStructIdCol.Add(objId)
+                            pipeOrStructIdCol.Add(objId)
                         Else
                             allNetworksObjIdCollection.Add(objId)
                         End If
                     Next
-                    If netOrStructIdCol.Count > 0 Then
-                        ExportIndividualPipeStructureToSolid(t, netOrStructIdCol)
+                    If pipeOrStructIdCol.Count > 0 Then
+                        ExportIndividualPipeStructureToSolid(t, pipeOrStructIdCol)
                     Else
                         ExportAllPipeNetworksToSolid(t, allNetworksObjIdCollection)
                     End If

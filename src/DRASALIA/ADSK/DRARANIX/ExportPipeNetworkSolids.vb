@@ -31,18 +31,18 @@ Public Class ExportPipeNetworkSolids
             'obtém os sólidos das estruturas e tubulações e insere nos layers correspondentes
             If network IsNot Nothing Then
                 For Each id As ObjectId In network.GetPipeIds
-                    Dim objC As Pipe = TryCast(tr.GetObject(id, OpenMode.ForRead), Pipe)
+                    Dim pipe As Pipe = TryCast(tr.GetObject(id, OpenMode.ForRead), Pipe)
 
-                    If objC IsNot Nothing Then
-                        ExportSolidAndAddPropertySets(tr, id.Database, objC, Globals.psPipesName)
+                    If pipe IsNot Nothing Then
+                        ExportSolidAndAddPropertySets(tr, id.Database, pipe, Globals.psPipesName)
                     End If
                 Next
 
                 For Each id As ObjectId In network.GetStructureIds
-                    Dim objC As [Structure] = TryCast(tr.GetObject(id, OpenMode.ForRead), [Structure])
+                    Dim [structure] As [Structure] = TryCast(tr.GetObject(id, OpenMode.ForRead), [Structure])
 
-                    If objC IsNot Nothing Then
-                        ExportSolidAndAddPropertySets(tr, id.Database, objC, Globals.psStructureName)
+                    If [structure] IsNot Nothing Then
+                        ExportSolidAndAddPropertySets(tr, id.Database, [structure], Globals.psStructureName)
                     End If
                 Next
             End If
@@ -152,9 +152,9 @@ Public Class ExportPipeNetworkSolids
             'acrescenta um layer com esse nome
 
             lt.UpgradeOpen()
-            Dim noWallObjLayer As New LayerTableRecord With {.Name = layerName}
-            lt.Add(noWallObjLayer)
-            tr.AddNewlyCreatedDBObject(noWallObjLayer, True)
+            Dim newLayer As New LayerTableRecord With {.Name = layerName}
+            lt.Add(newLayer)
+            tr.AddNewlyCreatedDBObject(newLayer, True)
         End If
 
         solid.Layer = layerName

@@ -393,16 +393,16 @@ Partial Public Class Utils
                 If Not networkObj Is Nothing Then
                     ' Add pipes to the list
                     For Each pipeId In networkObj.GetPipeIds()
-                        Dim pipeTrans = TryCast(tr.GetObject(pipeId, OpenMode.ForRead), Pipe)
-                        If Not pipeTrans Is Nothing Then
-                            Globals.pipeStructureHandles.Add(pipeTrans.Handle)
+                        Dim pipe = TryCast(tr.GetObject(pipeId, OpenMode.ForRead), Pipe)
+                        If Not pipe Is Nothing Then
+                            Globals.pipeStructureHandles.Add(pipe.Handle)
                         End If
                     Next
                     ' Add structures to the list
                     For Each structId In networkObj.GetStructureIds()
-                        Dim structTrans = TryCast(tr.GetObject(structId, OpenMode.ForRead), [Structure])
-                        If Not structTrans Is Nothing Then
-                            Globals.pipeStructureHandles.Add(structTrans.Handle)
+                        Dim [structure] = TryCast(tr.GetObject(structId, OpenMode.ForRead), [Structure])
+                        If Not [structure] Is Nothing Then
+                            Globals.pipeStructureHandles.Add([structure].Handle)
                         End If
                     Next
                 End If
