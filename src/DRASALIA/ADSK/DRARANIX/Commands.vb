@@ -90,7 +90,6 @@ Public Class Commands
                                 Exit Sub
                             Else
                                 For Each kvp As KeyValuePair(Of String, List(Of ObjectId)) In Form_SelectNetwork.SelectedNetworks
-                                    Dim networkName As String = kvp.Key
                                     Dim networkObjIdList As List(Of ObjectId) = kvp.Value
                                     For Each networkObjId In networkObjIdList
                                         allNetworksObjIdCollection.Add(networkObjId)
@@ -101,8 +100,7 @@ Public Class Commands
 
                         ElseIf keyword.Equals("TOdas", StringComparison.OrdinalIgnoreCase) Then
                             Dim allnetIdList As New List(Of ObjectId)
-                            For Each networkObj In CivilDoc.GetPipeNetworkIds
-                                Dim networkId As ObjectId = CType(networkObj, ObjectId)
+                            For Each networkId As ObjectId In CivilDoc.GetPipeNetworkIds
                                 Dim network As DBObject = t.GetObject(networkId, OpenMode.ForRead)
                                 ' Only ids that open as Aec.Network are exported.
                                 If TypeOf network Is Aec.Network Then
@@ -189,7 +187,6 @@ Public Class Commands
                                     For Each createdId In createdIds
 
                                         Dim solid3dId As ObjectId = solidInfo.Item1
-                                        Dim Handle_Sub_Type As String = solidInfo.Item2
                                         Dim parentHandle As Handle = solidInfo.Item3
 
                                         ' A solid in the target file is replaced when its parent

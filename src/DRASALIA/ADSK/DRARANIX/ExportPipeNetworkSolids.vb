@@ -74,16 +74,13 @@ Public Class ExportPipeNetworkSolids
         'verifica se o pipe/structure já possui sólido, se sim, apaga
         For Each tuple As Tuple(Of ObjectId, String, Handle) In Globals.existingSolidList
             Dim idSolid As ObjectId = tuple.Item1
-            Dim layer As String = tuple.Item2
             Dim handlePipeStructure As Handle = tuple.Item3
 
             If handlePipeStructure.Equals(obj.Handle) Then
-                Dim acTrans = tr
-
                 ' The last argument opens the solid even if its layer is locked, so Erase can
                 ' still run on it.
-                Dim acEnt1 As Autodesk.AutoCAD.DatabaseServices.Entity = acTrans.GetObject(idSolid, OpenMode.ForWrite, False, True)
-                acEnt1.Erase()
+                Dim existingSolid As Autodesk.AutoCAD.DatabaseServices.Entity = tr.GetObject(idSolid, OpenMode.ForWrite, False, True)
+                existingSolid.Erase()
 
                 ' The list is changed during its own For Each, so the loop must exit right after
                 ' Remove. This also means only the first matching solid is erased.

@@ -245,9 +245,7 @@ Partial Public Class Utils
         End If
 
         For Each kv In values
-            Dim propName As String = kv.Key
-            Dim propValue As Object = kv.Value
-            UpdateProperty(pSet, propName, propValue)
+            UpdateProperty(pSet, kv.Key, kv.Value)
         Next
     End Sub
     Private Shared Sub UpdateProperty(pset As PropertySet, propName As String, propValue As Object)
